@@ -1346,6 +1346,24 @@ Public Class IxlaNex
     End Function
 
     ''' <summary>
+    ''' Switches one zone on for duration minutes, as RetryRequests.RetryAll does: BACnet zones
+    ''' through bacwp, picked by device code, all others through the OPC server. AllowPassCheck is
+    ''' taken and not used.
+    ''' </summary>
+    Public Shared Function ActivateDeviceZone(ByVal OPCtag As String, ByVal duration As Double, ByVal Address As Integer, ByVal InstanceNum As Integer, ByVal Type As Integer, ByVal ObjectCode As String, ByVal Attribute As String, ByVal IsBacnet As Boolean, ByVal BACnetDeviceCode As Integer, Optional ByVal AllowPassCheck As Integer = 0) As Boolean
+        If Not IsBacnet Then
+            Return SendOverrideRequest_to_ControlSystem(OPCtag, Address, InstanceNum, duration, ObjectCode, Attribute, Type)
+        ElseIf Utilities.isASIC1Device(BACnetDeviceCode) Then
+            Return activateASIC1BACnetDevice(Address)
+        ElseIf Utilities.isBACiQDevice(BACnetDeviceCode) Then
+            Return activateBACiQDevice(Address)
+        ElseIf Utilities.isASIC3Device(BACnetDeviceCode) Then
+            Return updateASIC3BACnetDevice(Address, InstanceNum, duration)
+        End If
+        Return activateBACnetDevice(Address, InstanceNum, duration)
+    End Function
+
+    ''' <summary>
     ''' Sends one override through the OPC server and returns True only if the device ends up
     ''' holding the requested minutes, or already held at least that many before the call.
     ''' </summary>
@@ -1698,7 +1716,7 @@ Public Class IxlaNex
         File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": " & ItemIDs(1).ToString & ", " & ClientHandles(1).ToString & ", " & serverHandles(1).ToString & ", " & Errors(1).ToString & ", " & DataTypes(1).ToString & ", " & accessPaths(1).ToString & vbCrLf)
     End Sub
 
-    Public Shared Sub AddTextToList(ByRef filteredTxt As String, ByVal bIsHeartbeatMessage As Boolean, Optional ByVal rawText As String = "")
+    Public Shared Sub AddTextToList(ByRef filteredTxt As String, Optional ByVal bIsHeartbeatMessage As Boolean = False, Optional ByVal rawText As String = "")
         Try
             If rawText = "" Then rawText = filteredTxt
 

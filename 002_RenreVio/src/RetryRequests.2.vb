@@ -1,55 +1,9 @@
 Imports System.IO
 
 ''' <summary>
-''' Shared list of pending override requests, keyed by fPK. Add keeps at most one entry per fPK.
+''' RetryAll, the pass over the same list as RetryRequests.vb that calls the device functions itself.
 ''' </summary>
-Public Class RetryRequests
-
-    Private Const RETRY_LIMIT As Int16 = 5
-
-    'holds the retry list
-    Shared RetryList() As RetryRequest
-
-    '*******************************************************************
-    '------ADD------
-    Public Shared Sub Add(ByVal newRequest As RetryRequest)
-        Dim oldLen As Integer = 0
-
-        If RetryList Is Nothing Then
-            ' The first request creates a one-slot array, and oldLen stays 0 so it lands in slot
-            ' 0.
-            ReDim RetryList(oldLen)
-        Else
-            If FindIndex(newRequest.fPK) = -1 Then 'ONLY Add If Not Already In List
-                oldLen = RetryList.Length
-                ' The new upper bound equals the old length, so the array grows by one slot. For
-                ' example, with length 3 the bounds become 0 to 3 and the request goes into index
-                ' 3.
-                ReDim Preserve RetryList(oldLen)
-            Else : Exit Sub
-            End If
-        End If
-
-        RetryList(oldLen) = newRequest
-    End Sub
-
-    '*******************************************************************
-    '------FIND------
-    Public Shared Function FindIndex(ByVal PK As String) As Integer
-        ' Returns -1 when the list is Nothing or no entry has this PK. Otherwise it returns the
-        ' first match.
-        Dim index As Integer = -1
-
-        If RetryList IsNot Nothing Then
-            For Loop1 As Integer = 0 To RetryList.Length - 1
-                If RetryList(Loop1).fPK = PK Then index = Loop1 : Exit For
-            Next
-        End If
-
-        Return index
-
-    End Function
-
+Partial Public Class RetryRequests
 
     '*******************************************************************
     '------RETRY ALL------
@@ -59,14 +13,14 @@ Public Class RetryRequests
         Dim PKList_Fail As String = ""
 
         Try
-            If RetryList IsNot Nothing Then
+            If RetryReqList IsNot Nothing Then
 
                 'ATTEMPT TO ACTIVATE OR Mark as Abandoned
-                For Loop1 As Int16 = 0 To RetryList.Length - 1
+                For Loop1 As Int16 = 0 To RetryReqList.Length - 1
                     Try
 
-                        If RetryList(Loop1) IsNot Nothing Then
-                            With RetryList(Loop1)
+                        If RetryReqList(Loop1) IsNot Nothing Then
+                            With RetryReqList(Loop1)
 
                                 ' Only state 1 leads to an activation attempt. State 0 sends the
                                 ' PK to the failure list below.
@@ -167,8 +121,8 @@ Public Class RetryRequests
                 End If
 
                 'REMOVE ACTIVATED OR ABANDONED REQUESTS FROM THE LIST
-                For Loop1 As Int16 = RetryList.Length - 1 To 0 Step -1
-                    With RetryList(Loop1)
+                For Loop1 As Int16 = RetryReqList.Length - 1 To 0 Step -1
+                    With RetryReqList(Loop1)
 
                         If .Activated Or .Abandoned Then
                             Remove(.fPK)
@@ -182,32 +136,6 @@ Public Class RetryRequests
         Catch ex As Exception
 
         End Try
-    End Sub
-
-    '*******************************************************************
-    '------REMOVE------
-    Public Shared Sub Remove(ByVal PK As String)
-        If RetryList Is Nothing Then
-            Exit Sub
-        Else
-            Dim index As Integer = FindIndex(PK)
-
-            If index = -1 Then Exit Sub
-            ' Later entries shift down one slot, then the array shrinks by one. For example,
-            ' removing index 1 from 4 entries moves 2 and 3 to 1 and 2, leaving 3 entries.
-            If RetryList.Length > 1 Then
-                For Loop1 As Int16 = index To RetryList.Length - 2
-                    RetryList(Loop1) = RetryList(Loop1 + 1)
-                Next
-                Dim oldLen As Integer = RetryList.Length - 2
-                ReDim Preserve RetryList(oldLen)
-            Else
-                ' Removing the last entry resets the list to Nothing, so the next Add starts a
-                ' fresh array.
-                RetryList = Nothing
-            End If
-
-        End If
     End Sub
 
 End Class
