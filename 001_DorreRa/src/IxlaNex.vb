@@ -1991,7 +1991,7 @@ Public Class IxlaNex
         If Len(strKey) < 20 Then
             strKey = strKey.PadRight(20, "0"c)
         ElseIf Len(strKey) > 20 Then
-            strKey = strKey.Substring(1, 20)
+            strKey = strKey.Substring(0, 20)
         End If
 
         Return strKey

@@ -176,7 +176,7 @@ Public Class RetryDeactivations
                     RetryDeacList(i) = RetryDeacList(i + 1)
                 Next
                 newLength = RetryDeacList.Length - 1
-                ReDim Preserve RetryDeacList(newLength)
+                ReDim Preserve RetryDeacList(newLength - 1)
             Else
                 'If this was the last 1 then we can just set the array to nothing...
                 RetryDeacList = Nothing

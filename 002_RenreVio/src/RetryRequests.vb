@@ -2,7 +2,7 @@
 ''' Shared list of pending zone activations keyed by fPK, in insertion order with no empty slots.
 ''' Both retry passes and Remove work on this one static array.
 ''' </summary>
-Public Class RetryRequests
+Partial Public Class RetryRequests
     Private Const RETRY_LIMIT As Int16 = 5
     Private Shared RetryReqList() As RetryRequest
 
@@ -287,7 +287,7 @@ Public Class RetryRequests
                     RetryReqList(i) = RetryReqList(i + 1)
                 Next
                 newLength = RetryReqList.Length - 1
-                ReDim Preserve RetryReqList(newLength)
+                ReDim Preserve RetryReqList(newLength - 1)
             Else
                 'If this was the last 1 then we can just set the array to nothing...
                 RetryReqList = Nothing

@@ -88,7 +88,7 @@ Public Class ZoneDial_Licensing
 
     Friend Function LicenseStatus(ByVal iModule As Int16, ByRef strLicenseType As String, ByRef bRunCustomDLL As Boolean, ByRef sAPP_or_SRV As String, ByRef bRunMobileUI As Boolean) As String
         Dim modname As String = System.Reflection.Assembly.GetExecutingAssembly.Location
-        modname = modname.Substring(0, modname.LastIndexOf("\"))
+        modname = Path.GetDirectoryName(modname)
         Dim sLicenseStatus As String = "License.dat could not be found"
         Dim sVolumeSerial As String = "n/a"
         Dim sl As System.IO.StreamReader
@@ -206,7 +206,7 @@ Public Class ZoneDial_Licensing
 
     Friend Function EventSchedulerLicenseCheck(ByRef strLicenseType As String, ByRef sAPP_or_SRV As String) As String
         Dim modname As String = System.Reflection.Assembly.GetExecutingAssembly.Location
-        modname = modname.Substring(0, modname.LastIndexOf("\"))
+        modname = Path.GetDirectoryName(modname)
         Dim sLicenseStatus As String = "License.dat could not be found"
         Dim sVolumeSerial As String = "n/a"
 
