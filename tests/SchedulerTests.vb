@@ -82,16 +82,24 @@ Public Class SchedulerTests
     <Fact>
     Public Sub CurtailmentMovesTheCurtailedRequestsEndToNowPlusTheMinutesLeft()
         run.AddOPCZone("ZC", 204, "Curtail")
+        run.AddOPCZone("ZL", 209, "Curtail")
         run.AddOverride("OR", "ZC", Now.AddMinutes(-30), Now.AddMinutes(3))
-        run.Sql("UPDATE tbl_Executed_Overrides SET fExecuted = 1 WHERE fPK = @p0", "OR")
+        ' ends on a later day, at midnight, a time of day earlier than now
+        run.AddOverride("ORL", "ZL", Now.AddMinutes(-30), Now.Date.AddDays(2))
+        run.Sql("UPDATE tbl_Executed_Overrides SET fExecuted = 1")
         run.AddOverride("OC", "ZC", Now.AddMinutes(-1), Now.AddMinutes(9), type:=2, curtailed:="OR")
+        run.AddOverride("OCL", "ZL", Now.AddMinutes(-1), Now.AddMinutes(9), type:=2, curtailed:="ORL")
 
         RunFolder.NewService().TimerFireEvent(Nothing)
 
-        Assert.Equal(1L, run.Field("OC", "fExecuted"))
-        Dim newEnd As Date = CDate(run.Field("OR", "fEndDate")).Add(CDate(run.Field("OR", "fEndTime")).TimeOfDay)
-        Assert.InRange(newEnd, Now.AddMinutes(7), Now.AddMinutes(9))
+        For Each curtailed As String In {"OR", "ORL"}
+            Dim newEnd As Date = CDate(run.Field(curtailed, "fEndDate")).Add(CDate(run.Field(curtailed, "fEndTime")).TimeOfDay)
+            Assert.InRange(newEnd, Now.AddMinutes(7), Now.AddMinutes(9))
+        Next
+        Assert.Equal(2L, run.Sql("SELECT COUNT(*) FROM tbl_Executed_Overrides WHERE fType = 2 AND fExecuted = 1"))
         Assert.Contains("CURTAILED Zone #204", run.Log())
+        Assert.Contains("CURTAILED Zone #209", run.Log())
+        Assert.Equal(2L, run.Sql("SELECT COUNT(*) FROM tbl_Notifications WHERE fAction = @p0", "is being deactivated at"))
     End Sub
 
     <Fact>

@@ -451,14 +451,15 @@ Public Class IxlaNex
                             ' is a macro 
                             If rs.Fields("fType").Value = 2 Then
                                 ' requesting macro is a CURTAIL
-                                ' skip it if the end time of the curtailed request has already passed today
+                                ' skip it if the end date and time of the curtailed request have already passed
 
+                                Dim cEndDate As Date = rs.Fields("TEC.fEndDate").Value
                                 Dim cEndTime As Date = rs.Fields("TEC.fEndTime").Value
 
-                                cEndTime = New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, cEndTime.Hour, cEndTime.Minute, cEndTime.Second)
+                                cEndTime = New Date(cEndDate.Year, cEndDate.Month, cEndDate.Day, cEndTime.Hour, cEndTime.Minute, cEndTime.Second)
 
 
-                                ' Once the curtailed request has already ended today, there is
+                                ' Once the curtailed request has already ended, there is
                                 ' nothing left to curtail, and the row is skipped without counting
                                 ' as a failure.
                                 If cEndTime < DateTime.Now Then
