@@ -2,6 +2,7 @@ Imports System.Configuration.Install
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
 Imports System.ServiceProcess
 Imports System.Text
 Imports System.Threading
@@ -52,6 +53,9 @@ Public Class SchedulerTests
         run.AddOverride("OB", "ZB", Now.AddMinutes(-1), Now.AddMinutes(30))
         run.AddOverride("OO", "ZO", Now.AddMinutes(-1), Now.AddMinutes(44))
         run.AddOverride("OF", "ZB", Now.AddMinutes(5), Now.AddMinutes(30))
+        ' cancelled, and ends today, so it must stay off
+        run.AddOverride("OCX", "ZB", Now.AddMinutes(-1), Now.Date.AddHours(23).AddMinutes(59))
+        run.Sql("UPDATE tbl_Executed_Overrides SET fCancelled = 1 WHERE fPK = @p0", "OCX")
 
         RunFolder.NewService().TimerFireEvent(Nothing)
 
@@ -59,6 +63,7 @@ Public Class SchedulerTests
         Assert.Equal(1L, run.Field("OO", "fExecuted"))
         Assert.IsType(Of Date)(run.Field("OO", "fSchedulerExecuteTime"))
         Assert.Equal(0L, run.Field("OF", "fExecuted"))
+        Assert.Equal(0L, run.Field("OCX", "fExecuted"))
         ' the minutes left: 45 requested, one or two gone since the start minute
         Assert.InRange(CInt(RunFolder.OPCValue("Activation.@202.AV.PV#1")), 43, 44)
         Assert.Contains("ACTIVATED Zone #201", run.Log())
@@ -66,9 +71,29 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub ATimerCallWhileAPassRunsLeavesThatPassToFinish()
+        For zone As Integer = 211 To 220
+            run.AddBACnetZone("ZP" & zone, zone, 4)
+            run.AddOverride("OP" & zone, "ZP" & zone, Now.AddMinutes(-1), Now.AddMinutes(30))
+        Next
+        Dim service As IxlaNex = RunFolder.NewService()
+        Dim pass As Task = Task.Run(Sub() service.TimerFireEvent(Nothing))
+        RunFolder.WaitFor(Function() run.Log().Contains(": OK OP"), 20)
+
+        service.TimerFireEvent(Nothing)
+
+        Assert.True(pass.Wait(30000))
+        Assert.Equal(10L, run.Sql("SELECT COUNT(*) FROM tbl_Executed_Overrides WHERE fExecuted = 1"))
+    End Sub
+
+    <Fact>
     Public Sub FailedSendRaisesTheTryCountOnEachPass()
         run.AddOPCZone("ZX", 203, "")
         run.AddOverride("OX", "ZX", Now.AddMinutes(-1), Now.AddMinutes(30))
+        ' a BACnet zone whose tool cannot be run
+        run.AddBACnetZone("ZT", 210, 4)
+        run.AddOverride("OT", "ZT", Now.AddMinutes(-1), Now.AddMinutes(30))
+        File.Delete(run.Path & "/C:/ZALDETIA Controls/BACnetTools/bacwp.exe")
         Dim service As IxlaNex = RunFolder.NewService()
 
         service.TimerFireEvent(Nothing)
@@ -76,6 +101,7 @@ Public Class SchedulerTests
 
         Assert.Equal(0L, run.Field("OX", "fExecuted"))
         Assert.Equal(2L, run.Field("OX", "fExecuteTryCount"))
+        Assert.Equal(2L, run.Field("OT", "fExecuteTryCount"))
         Assert.Contains("OPC_E_INVALIDITEMID", run.Log())
     End Sub
 
@@ -89,6 +115,8 @@ Public Class SchedulerTests
         run.Sql("UPDATE tbl_Executed_Overrides SET fExecuted = 1")
         run.AddOverride("OC", "ZC", Now.AddMinutes(-1), Now.AddMinutes(9), type:=2, curtailed:="OR")
         run.AddOverride("OCL", "ZL", Now.AddMinutes(-1), Now.AddMinutes(9), type:=2, curtailed:="ORL")
+        ' names no curtailed request: sent, and only logged
+        run.AddOverride("OCU", "ZC", Now.AddMinutes(-1), Now.AddMinutes(9), type:=2)
 
         RunFolder.NewService().TimerFireEvent(Nothing)
 
@@ -96,10 +124,11 @@ Public Class SchedulerTests
             Dim newEnd As Date = CDate(run.Field(curtailed, "fEndDate")).Add(CDate(run.Field(curtailed, "fEndTime")).TimeOfDay)
             Assert.InRange(newEnd, Now.AddMinutes(7), Now.AddMinutes(9))
         Next
-        Assert.Equal(2L, run.Sql("SELECT COUNT(*) FROM tbl_Executed_Overrides WHERE fType = 2 AND fExecuted = 1"))
+        Assert.Equal(3L, run.Sql("SELECT COUNT(*) FROM tbl_Executed_Overrides WHERE fType = 2 AND fExecuted = 1"))
         Assert.Contains("CURTAILED Zone #204", run.Log())
         Assert.Contains("CURTAILED Zone #209", run.Log())
-        Assert.Equal(2L, run.Sql("SELECT COUNT(*) FROM tbl_Notifications WHERE fAction = @p0", "is being deactivated at"))
+        Assert.Contains("unknown rCurtail PK", run.Log())
+        Assert.Equal(3L, run.Sql("SELECT COUNT(*) FROM tbl_Notifications WHERE fAction = @p0", "is being deactivated at"))
     End Sub
 
     <Fact>
@@ -109,13 +138,23 @@ Public Class SchedulerTests
         run.AddOverride("OD", "ZD", Now.AddMinutes(-20), Now.AddMinutes(-2))
         run.AddOverride("OK1", "ZK", Now.AddMinutes(-20), Now.AddMinutes(-2))
         run.AddOverride("OK2", "ZK", Now.AddMinutes(-5), Now.AddMinutes(30))
+        run.AddBACnetZone("ZG", 207, 4)
+        run.AddOverride("OG", "ZG", Now.AddMinutes(-20), Now.AddMinutes(-2))
         run.Sql("UPDATE tbl_Executed_Overrides SET fExecuted = 1")
-
-        RunFolder.NewService().TimerFireEvent(Nothing)
+        ' the log then holds what bacwp printed for each write
+        Dim detail As FieldInfo = GetType(IxlaNex).GetField("DEBUG_MODE_LINE_DETAIL", BindingFlags.NonPublic Or BindingFlags.Static)
+        detail.SetValue(Nothing, True)
+        Try
+            RunFolder.NewService().TimerFireEvent(Nothing)
+        Finally
+            detail.SetValue(Nothing, False)
+        End Try
 
         Assert.IsType(Of Date)(run.Field("OD", "fDeactivatedTime"))
         Assert.IsType(Of DBNull)(run.Field("OK1", "fDeactivatedTime"))
         Assert.Contains("DEACTIVATED Zone #205", run.Log())
+        ' a generic BACnet zone gets 0 minutes written to the point its activation set
+        Assert.Contains("WriteProperty device 207 object 2:1 property 85 priority 1 index -1 tag 2 value 0", run.Log())
     End Sub
 
     <Fact>
@@ -157,6 +196,19 @@ Public Class SchedulerTests
                      run.Sql("SELECT fUser || '|' || fEmail || '|' || fZone || '|' || fZoneNumber || '|' || fType || '|' || fAction || '|' || fSent FROM tbl_Notifications"))
         Assert.Equal(start.ToString("yyyy-MM-dd HH:mm:00"), CDate(run.Sql("SELECT fStartTime FROM tbl_Notifications")).ToString("yyyy-MM-dd HH:mm:ss"))
         Assert.StartsWith("92", CStr(run.Sql("SELECT fPK FROM tbl_Notifications")))
+    End Sub
+
+    <Fact>
+    Public Sub ConflictIsFoundOnlyWithAnotherUsersExecutedRequestOnTheZone()
+        run.Sql("INSERT INTO tbl_USER (fPK, fFirstName, fLastName) VALUES (@p0, @p1, @p2)", "U2", "Bo", "Other")
+        run.AddBACnetZone("ZF", 210, 4)
+        run.AddOverride("OU", "ZF", Now.AddMinutes(-5), Now.AddMinutes(60), user:="U2")
+        run.Sql("UPDATE tbl_Executed_Overrides SET fExecuted = 1")
+        Dim service As IxlaNex = RunFolder.NewService()
+        Assert.True(service.OpenDB_Connection())
+
+        Assert.True(service.ConflictOnThisZone(Now, 30, "ZF", "U1"))
+        Assert.False(service.ConflictOnThisZone(Now, 30, "ZF", "U2"))
     End Sub
 
     <Fact>

@@ -183,6 +183,8 @@ Public Class IxlaNex
         Try
             EventLog.WriteEntry("ZALDETIA ZoneDial Scheduler stopped")
 
+            oTimer.Change(Timeout.Infinite, Timeout.Infinite)
+
         Catch ex As Exception
 
         End Try
@@ -213,6 +215,10 @@ Public Class IxlaNex
         Dim curDayString As String
         Dim prevEventDateTime As Date
         Dim bConnectionOpened As Boolean = False
+
+        ' A call that comes while a pass is running returns here, before the Try, so the Finally
+        ' block below runs only for the pass that set the flag.
+        If Me.skipProcessing Then Exit Sub
 
         Try
 
@@ -246,7 +252,6 @@ Public Class IxlaNex
 
             ' The flag and the stopped timer keep timer passes from overlapping while one is
             ' running. The Finally block clears the flag and restarts the timer at TIMER_INTERVAL.
-            If Me.skipProcessing Then Exit Try
             Me.skipProcessing = True
             Me.oTimer.Change(Timeout.Infinite, Timeout.Infinite)
             If DEBUG_MODE_TIMER_FIRE Then
@@ -347,12 +352,12 @@ Public Class IxlaNex
                 & " TEO.fExecuteTryCount, TEO.fPK as fPK, TZ.fPK as ZonePK, TEO.fExecuted, TEC.fEndDate, TEC.fEndTime " _
                 & " FROM (tbl_Executed_Overrides TEO INNER JOIN tbl_Zone TZ ON TEO.rZone = TZ.fPK) " _
                 & "LEFT OUTER JOIN tbl_Executed_Overrides TEC ON TEO.rCurtailedRequest = TEC.fPK " _
-                & " WHERE (((TEO.fCancelled IS NULL OR TEO.fCancelled = 0) AND " _
-                & " (TEO.fExecuteTryCount IS NULL OR TEO.fExecuteTryCount <= " & MAX_RETRY_COUNT & ") AND " _
+                & " WHERE (TEO.fCancelled IS NULL OR TEO.fCancelled = 0) AND " _
+                & " (TEO.fExecuteTryCount IS NULL OR TEO.fExecuteTryCount <= " & MAX_RETRY_COUNT & ") AND ((" _
                 & " ((TEO.fStartDate < #" & curDayString & "#) OR (TEO.fStartDate = #" & curDayString & "# AND TEO.fStartTime <= #" & timeString & "#)) AND " _
                 & " TEO.fStartDate >= #" & curTimeFromOldestEventSTartDateTime & "# AND TEO.fStartTime >= #" & curTimeFromOldestEventStartDTAdjusted & "# AND " _
                 & " ((TEO.fEndTime > #" & timeString & "# AND TEO.fEndDate = #" & curDayString & "#) OR " _
-                & " (TEO.fEndDate > #" & curDayString & "#))))  OR (TEO.fType = 2 AND TEO.fStartDate = #" & curDayString & "# OR TEO.fEndDate = #" & curDayString & "#) " _
+                & " (TEO.fEndDate > #" & curDayString & "#)))  OR (TEO.fType = 2 AND TEO.fStartDate = #" & curDayString & "# OR TEO.fEndDate = #" & curDayString & "#)) " _
                 & " ORDER BY TEO.fType, TEO.fStartDate, TEO.fStartTime, TEO.fTimeDuration DESC, TEO.fDurationMinutes DESC"
             If DEBUG_MODE_LINE_DETAIL Then
                 File.AppendAllText(Me.LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": sSQL =" & sSQL & vbCrLf)
@@ -449,9 +454,10 @@ Public Class IxlaNex
                         ' through the bacwp command-line tool, picked by device code.
                         If rs.Fields("fBACnet").Value = 0 Then
                             ' is a macro 
-                            If rs.Fields("fType").Value = 2 Then
+                            If rs.Fields("fType").Value = 2 AndAlso Not IsDBNull(rs.Fields("TEC.fEndDate").Value) Then
                                 ' requesting macro is a CURTAIL
-                                ' skip it if the end date and time of the curtailed request have already passed
+                                ' skip it if the end date and time of the curtailed request have already passed;
+                                ' one with no curtailed request is sent, and only logged below
 
                                 Dim cEndDate As Date = rs.Fields("TEC.fEndDate").Value
                                 Dim cEndTime As Date = rs.Fields("TEC.fEndTime").Value
@@ -785,6 +791,7 @@ Public Class IxlaNex
                     File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": sSQL (deac bac all) =" & sSQL & vbCrLf)
                 End If
 
+                rs.Close()
                 rs = activeConn.Execute(sSQL)
                 bConnectionOpened = True
 
@@ -967,8 +974,12 @@ Public Class IxlaNex
                                                    & " VALUES ('" & CreatePrimaryKey("92") & "','" & SqlText(RequestingUser_Email) & "','" & SqlText(RequestingUser_Name) & "',#" & sStartTime & "#,#" & sEndTime & "#,'" & SqlText(Zone_Name) & "','" _
                                                    & SqlText(sAction) & "'," & notificationType & "," & notifyZoneNumber & ",0)")
 
+                            Else
+                                rsUser.Close()
                             End If
 
+                        Else
+                            rsUser.Close()
                         End If
 
                     Next
@@ -1039,8 +1050,8 @@ Public Class IxlaNex
                                & "OR (fEndDate > #" & scanDate.ToString("d") & "#))")
         End If
 
-        ' initially assume the best
-        bConflict = False
+        ' any such request is a conflict
+        bConflict = Not rs.EOF
 
         If Not rs.EOF And bConflict Then
             rs.MoveFirst()
@@ -1098,8 +1109,8 @@ Public Class IxlaNex
             oProcess.StartInfo.UseShellExecute = False
             oProcess.StartInfo.RedirectStandardOutput = True
             oProcess.StartInfo.CreateNoWindow = True
-            ' Sends the same argument list as deactivateASIC1BACnetDevice.
-            oProcess.StartInfo.Arguments = " " & devAddress & " 19 2 85 1 -1 2 5"
+            ' Writes 0 minutes to the point that activateBACnetDevice sets.
+            oProcess.StartInfo.Arguments = " " & devAddress & " 2 " & devInstance & " 85 1 -1 2 0"
             oProcess.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
             oProcess.Start()
 
@@ -1117,7 +1128,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
         End Try
 
         Return devWrite
@@ -1149,7 +1160,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
         End Try
 
         Return devWrite
@@ -1189,7 +1200,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
         End Try
 
         Return devWrite
@@ -1232,7 +1243,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
         End Try
 
         Return devWrite
@@ -1265,7 +1276,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
         End Try
 
         Return devWrite
@@ -1300,7 +1311,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
         End Try
 
         Return devWrite
@@ -1333,7 +1344,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
         End Try
 
         Return devWrite
