@@ -218,7 +218,8 @@ Public Class SchedulerTests
         Dim received As New StringBuilder
         Dim server As Task = Task.Run(Sub() Converse(listener, received))
 
-        Call New mySendMail().SendMessage("Zone 101 is on", "<b>Lobby</b> until 18:00", "", "ada@example.com", "", "", "127.0.0.1",
+        File.WriteAllText(run.Path & "/schedule.txt", "Lobby 08:00-18:00")
+        Call New mySendMail().SendMessage("Zone 101 is on", "<b>Lobby</b> until 18:00", "", "ada@example.com", "bo@example.com", run.Path & "/schedule.txt", "127.0.0.1",
                                           CType(listener.LocalEndpoint, IPEndPoint).Port, "scheduler@example.com", "secret", False, False)
         Assert.True(server.Wait(10000))
         listener.Stop()
@@ -226,6 +227,8 @@ Public Class SchedulerTests
         Dim mail As String = received.ToString()
         Assert.Contains("MAIL FROM:<scheduler@example.com>", mail)
         Assert.Contains("RCPT TO:<ada@example.com>", mail)
+        Assert.Contains("RCPT TO:<bo@example.com>", mail)
+        Assert.Contains("name=schedule.txt", mail)
         Assert.Contains("Subject: Zone 101 is on", mail)
         Assert.Contains("text/html", mail)
     End Sub

@@ -27,27 +27,30 @@ Public Class mySendMail
     ''' <remarks></remarks>
     Public Sub SendMessage(ByVal subject As String, ByVal messageBody As String, ByVal fromAddress As String, ByVal toAddress As String, ByVal ccAddress As String, ByVal attachfilepath As String, ByVal smtpServer As String, ByVal portNumber As Integer, ByVal senderEmail As String, ByVal senderPassword As String, ByVal useSSL As Boolean, ByVal useSPA As Boolean)
 
-        Dim smtpClient As New SmtpClient(smtpServer, portNumber)
-        ' toAddress must hold exactly one address, or MailAddress throws FormatException.
-        Dim mailAddress As New MailAddress(toAddress)
-        Dim messageToSend As New MailMessage
+        Using smtpClient As New SmtpClient(smtpServer, portNumber), messageToSend As New MailMessage
+            ' toAddress must hold exactly one address, or MailAddress throws FormatException.
+            Dim mailAddress As New MailAddress(toAddress)
 
-        messageToSend.To.Add(mailAddress)
-        messageToSend.From = New MailAddress(senderEmail)
+            messageToSend.To.Add(mailAddress)
+            messageToSend.From = New MailAddress(senderEmail)
+            ' An empty ccAddress or attachfilepath adds no copy or attachment.
+            If ccAddress <> "" Then messageToSend.CC.Add(ccAddress)
+            If attachfilepath <> "" Then messageToSend.Attachments.Add(New Attachment(attachfilepath))
 
-        messageToSend.IsBodyHtml = True
+            messageToSend.IsBodyHtml = True
 
-        messageToSend.Subject = subject
-        messageToSend.Body = messageBody
+            messageToSend.Subject = subject
+            messageToSend.Body = messageBody
 
-        ' The login uses senderEmail as the user name together with senderPassword.
-        smtpClient.Credentials = New Net.NetworkCredential(senderEmail, senderPassword)
+            ' The login uses senderEmail as the user name together with senderPassword.
+            smtpClient.Credentials = New Net.NetworkCredential(senderEmail, senderPassword)
 
-        'Some mail systems will not support ssl.
-        smtpClient.EnableSsl = useSSL
+            'Some mail systems will not support ssl.
+            smtpClient.EnableSsl = useSSL
 
-        ' Send is synchronous and throws SmtpException on failure, which is not caught here.
-        smtpClient.Send(messageToSend)
+            ' Send is synchronous and throws SmtpException on failure, which is not caught here.
+            smtpClient.Send(messageToSend)
+        End Using
     End Sub
 
     Public Shared Function ValidateServerCertificate() As Boolean
