@@ -39,6 +39,26 @@ Public Class RetryListTests
     End Sub
 
     <Fact>
+    Public Sub SchedulerRetryActivationStaysQueuedUntilItsRowIsMarkedExecuted()
+        run.AddBACnetZone("Z303", 303, 4)
+        run.AddOverride("RU", "Z303", Now.AddMinutes(-1), Now.AddMinutes(30))
+        DorreRa.RetryRequests.Add(New DorreRa.RetryRequest("RU", "", 303, 1, 30, "", "", 0, 303, "Z303", True, 4, Now.AddMinutes(30)))
+
+        ' the fourth pass resends it, and its UPDATE fails on a dropped connection
+        Dim dropped As New ADODB.Connection
+        For pass As Integer = 1 To 4
+            DorreRa.RetryRequests.RetryAll(dropped, "#10:00:00 AM#", "#12/15/2026#")
+        Next
+        Assert.Equal(0, DorreRa.RetryRequests.FindIndex("RU"))
+        Assert.Equal(0L, run.Field("RU", "fExecuted"))
+        ' the next pass marks it
+        DorreRa.RetryRequests.RetryAll(db, "#10:00:00 AM#", "#12/15/2026#")
+
+        Assert.Equal(1L, run.Field("RU", "fExecuted"))
+        Assert.Equal(-1, DorreRa.RetryRequests.FindIndex("RU"))
+    End Sub
+
+    <Fact>
     Public Sub TickSubmitsEveryFourthCallFiveTimesThenRemoves()
         Dim queued As RetryRequest = Request("T")
         For calls As Integer = 1 To 24

@@ -173,8 +173,8 @@ Public Class RetryRequests
         Dim SuccessfulPKs As String = ""
         Dim FailedPKs As String = ""
 
-        ' Any exception outside the per-item handler, including one from the UPDATE, ends this
-        ' call without reaching the caller.
+        ' Any exception outside the per-item handler, including one from the UPDATE, is logged and
+        ' ends this call without reaching the caller.
         Try
             If Not RetryList Is Nothing Then
 
@@ -192,9 +192,11 @@ Public Class RetryRequests
 
                         With RetryList(i)
                             ' Tick runs once per pass whether or not the item is due. It returns 1
-                            ' to submit, 0 when the retry limit is reached, and 2 to wait.
+                            ' to submit, 0 when the retry limit is reached, and 2 to wait. An item
+                            ' already activated is listed again on every pass until the UPDATE
+                            ' below has marked its row.
                             Dim status As Integer = .Tick(.fPK)
-                            If (status = 1) Then
+                            If (status = 1 Or .Activated) Then
                                 'Check to see if override request is too old
                                 If Now > .RequestEndTime Then
                                     .Abandoned = True
@@ -230,9 +232,9 @@ Public Class RetryRequests
                                         End If
                                     End If
 
-                                    ' An activated item is taken out of the list in this same
-                                    ' pass. Because the loop runs backward, this does not skip an
-                                    ' unvisited item.
+                                    ' An activated item leaves the list only after the UPDATE
+                                    ' below has marked its row. If that fails, the item stays
+                                    ' and its key is sent again on the next pass.
                                     If (.Activated) Then
                                         ' Type 2 only changes the log wording to CURTAILING.
                                         If .Type = 2 Then
@@ -252,9 +254,6 @@ Public Class RetryRequests
                                             SuccessfulPKs &= ", '" & Replace(.fPK, "'", "''") & "'"
                                             SuccessfulCount += 1 'We have a successful submission, so record it.
                                         End If
-
-                                        'Removing should happen IMMEDIATELY after successful overrride,  otherwise an problems can occur with deleted items before update can occur.
-                                        Remove(.fPK)
                                     End If
 
                                 End If
@@ -300,7 +299,7 @@ NextLoopIteration:
                 'to true between the last RetryAll execution and this one.
                 For i = RetryList.Length - 1 To 0 Step -1
                     ' Tick and the expiry check above set Abandoned during this same pass, so such
-                    ' items leave the list now rather than on the next call.
+                    ' items leave the list now rather than on the next call, as do activated ones.
                     With RetryList(i)
                         If .Activated Or .Abandoned Then
                             Remove(.fPK)
@@ -310,6 +309,7 @@ NextLoopIteration:
 
             End If
         Catch ex As Exception
+            System.IO.File.AppendAllText(IxlaNex.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString() & vbCrLf)
         End Try
     End Sub
 
@@ -624,6 +624,7 @@ NextLoopIteration:
 
             End If
         Catch ex As Exception
+            System.IO.File.AppendAllText(IxlaNex.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString() & vbCrLf)
         End Try
     End Sub
 

@@ -154,7 +154,7 @@ Public Class RetryDeactivations
             End If
 
         Catch ex As Exception
-
+            ZoneDial_Scheduler.AddTextToList(ex.ToString)
         End Try
 
     End Sub

@@ -23,11 +23,12 @@ Partial Public Class RetryRequests
                             With RetryReqList(Loop1)
 
                                 ' Only state 1 leads to an activation attempt. State 0 sends the
-                                ' PK to the failure list below.
+                                ' PK to the failure list below. One activated before, whose UPDATE
+                                ' failed, is listed again.
                                 Dim state As Integer = .Tick(.fPK)
 
                                 'IF WE HAVE NOT TIMED OUT AND IT IS NOT ACTIVATED
-                                If state = 1 Then
+                                If state = 1 Or .Activated Then
 
                                     'CHECK IF OVERRIDE HAS PASSED WHOLE WINDOW
                                     If Now > .RequestEndTime Then
@@ -134,7 +135,7 @@ Partial Public Class RetryRequests
             End If
 
         Catch ex As Exception
-
+            ZoneDial_Scheduler.AddTextToList(ex.ToString)
         End Try
     End Sub
 

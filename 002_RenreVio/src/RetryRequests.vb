@@ -62,7 +62,8 @@ Partial Public Class RetryRequests
                         If Not RetryReqList(i) Is Nothing Then
                             Dim cdCurRequest As RetryRequest = RetryReqList(i)
                             TickResult = cdCurRequest.Tick(cdCurRequest.fPK)
-                            If TickResult = RetryRequest.SUBMIT Then
+                            ' One activated before, whose UPDATE failed, is listed again.
+                            If TickResult = RetryRequest.SUBMIT Or cdCurRequest.Activated Then
                                 'Try to schedule (time-out) the zone again...
                                 If Not cdCurRequest.Activated Then
                                     'We only really want to resubmit the zone for scheduling if it hasn't
@@ -162,8 +163,7 @@ Partial Public Class RetryRequests
     Public Shared Sub RetryAllRequests_ORIGINAL(ByRef activeConn As ADODB.Connection, ByVal _
         timeSQL As String, ByVal dateSQL As String)
         ' Same pass as RetryAllRequests with two differences: the activation call has no final
-        ' argument, and an exception on one entry is dropped without any log line before the pass
-        ' moves on.
+        ' argument, and an exception on one entry is logged in one line before the pass moves on.
         Dim i As Int16
         Dim TickResult As Int32
         'A count of the successful Primary Keys whose status we can set as being activated...
@@ -189,7 +189,8 @@ Partial Public Class RetryRequests
                         If Not RetryReqList(i) Is Nothing Then
                             Dim cdCurRequest As RetryRequest = RetryReqList(i)
                             TickResult = cdCurRequest.Tick(cdCurRequest.fPK)
-                            If TickResult = RetryRequest.SUBMIT Then
+                            ' One activated before, whose UPDATE failed, is listed again.
+                            If TickResult = RetryRequest.SUBMIT Or cdCurRequest.Activated Then
                                 'Try to schedule (time-out) the zone again...
                                 If Not cdCurRequest.Activated Then
                                     'We only really want to resubmit the zone for scheduling if it hasn't 
@@ -240,7 +241,7 @@ Partial Public Class RetryRequests
                             cdCurRequest = Nothing
                         End If
                     Catch ex As Exception
-                        'Do nothing here...
+                        ZoneDial_Scheduler.AddTextToList(ex.ToString)
                     End Try
                 Next
                 If SuccessCount > 0 Then
