@@ -1128,7 +1128,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
+            AddTextToList("Error: " & ex.Message)
         End Try
 
         Return devWrite
@@ -1160,7 +1160,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
+            AddTextToList("Error: " & ex.Message)
         End Try
 
         Return devWrite
@@ -1200,7 +1200,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
+            AddTextToList("Error: " & ex.Message)
         End Try
 
         Return devWrite
@@ -1243,7 +1243,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
+            AddTextToList("Error: " & ex.Message)
         End Try
 
         Return devWrite
@@ -1276,7 +1276,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
+            AddTextToList("Error: " & ex.Message)
         End Try
 
         Return devWrite
@@ -1311,7 +1311,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
+            AddTextToList("Error: " & ex.Message)
         End Try
 
         Return devWrite
@@ -1344,7 +1344,7 @@ Public Class IxlaNex
             oProcess.WaitForExit()
 
         Catch ex As Exception
-            File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": Error: " & ex.Message & vbCrLf)
+            AddTextToList("Error: " & ex.Message)
         End Try
 
         Return devWrite

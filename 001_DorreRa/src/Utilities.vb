@@ -309,7 +309,7 @@ NextLoopIteration:
 
             End If
         Catch ex As Exception
-            System.IO.File.AppendAllText(IxlaNex.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString() & vbCrLf)
+            IxlaNex.AddTextToList(ex.ToString(), False, "")
         End Try
     End Sub
 
@@ -624,7 +624,7 @@ NextLoopIteration:
 
             End If
         Catch ex As Exception
-            System.IO.File.AppendAllText(IxlaNex.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString() & vbCrLf)
+            IxlaNex.AddTextToList(ex.ToString(), False, "")
         End Try
     End Sub
 
