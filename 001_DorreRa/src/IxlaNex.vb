@@ -395,7 +395,7 @@ Public Class IxlaNex
                     ' A non-curtailment request inside its own start and end keeps its zone out of
                     ' the deactivation query further down, whether or not it has been executed
                     ' yet.
-                    If Date.Now >= ThisDateTime And Date.Now <= EndThisDateTime And rs.Fields("fType").Value <> 2 Then
+                    If Date.Now >= ThisDateTime And Date.Now <= EndThisDateTime And rs.Fields("fType").Value <> CURTAIL_OVERRIDE Then
 
                         ' the request is running now, so its zone must not be deactivated in this pass
                         If excludedZonePKList.Trim.Length = 0 Then
@@ -403,7 +403,7 @@ Public Class IxlaNex
                         Else
                             excludedZonePKList &= ",'" & rs.Fields("ZonePK").Value & "'"
                         End If
-                    ElseIf rs.Fields("fType").Value = 2 Then
+                    ElseIf rs.Fields("fType").Value = CURTAIL_OVERRIDE Then
 
                         ' A curtailment that has already been executed is not sent again.
                         If (Not IsDBNull(rs.Fields("fExecuted").Value)) AndAlso rs.Fields("fExecuted").Value <> 0 Then
@@ -454,7 +454,7 @@ Public Class IxlaNex
                         ' through the bacwp command-line tool, picked by device code.
                         If rs.Fields("fBACnet").Value = 0 Then
                             ' is a macro 
-                            If rs.Fields("fType").Value = 2 AndAlso Not IsDBNull(rs.Fields("TEC.fEndDate").Value) Then
+                            If rs.Fields("fType").Value = CURTAIL_OVERRIDE AndAlso Not IsDBNull(rs.Fields("TEC.fEndDate").Value) Then
                                 ' requesting macro is a CURTAIL
                                 ' skip it if the end date and time of the curtailed request have already passed;
                                 ' one with no curtailed request is sent, and only logged below
@@ -514,7 +514,7 @@ Public Class IxlaNex
                             bondcString = bondcString & "~" & EndThisDateTime.ToString("MM/dd/yyyy HH.mm.s")
                             'End time and date of request
 
-                            If rs.Fields("fType").Value = 2 Then
+                            If rs.Fields("fType").Value = CURTAIL_OVERRIDE Then
                                 iCurtailedRequestCount += 1
                                 ' The curtailment arrays are used from index 1. Each Preserve
                                 ' keeps one spare slot beyond the current count.
@@ -596,7 +596,7 @@ Public Class IxlaNex
 
                             Dim st As String = getTimeString(TimeDuration, MinuteDuration)
 
-                            If rs.Fields("fType").Value = 2 Then
+                            If rs.Fields("fType").Value = CURTAIL_OVERRIDE Then
 
 
                                 sNotification = "[" & Date.Now.ToLongTimeString & "] CURTAILED Zone #" & rs.Fields("fZoneNumber").Value & " in " & getHoursMins(TotalMinutes) & " (" & rs.Fields("ZoneName").Value & ")."
@@ -866,7 +866,7 @@ Public Class IxlaNex
                                 ' On the 50th failed deactivation the row goes to the deactivation
                                 ' retry list. The count written below then keeps the query from
                                 ' selecting it again.
-                                If CInt(rs.Fields("fDeactivateTryCount").Value) + 1 >= 50 Then
+                                If CInt(rs.Fields("fDeactivateTryCount").Value) + 1 >= MAX_DEACTIVATE_TRY_COUNT Then
 
                                     RetryDeactivations.Add(New RetryDeactivation( _
                                         CStr(rs.Fields("fPK").Value), _
@@ -1146,7 +1146,7 @@ Public Class IxlaNex
             oProcess.StartInfo.RedirectStandardOutput = True
             oProcess.StartInfo.CreateNoWindow = True
             ' Differs from activateASIC1BACnetDevice only in its last argument.
-            oProcess.StartInfo.Arguments = " " & devAddress & " 19 2 85 1 -1 2 " & 5
+            oProcess.StartInfo.Arguments = " " & devAddress & " 19 2 85 1 -1 2 " & DEFAULT_ASIC1_SCHEDULE_STATE
             oProcess.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
             oProcess.Start()
 
@@ -1169,7 +1169,7 @@ Public Class IxlaNex
 
     Public Shared Function deactivateJACEDevice(ByVal devAddress As Long, ByVal devInstance As Integer) As Boolean
         ' Deactivation is the update with a duration of 0.
-        Return updateJACEDevice(devAddress, devInstance, 0)
+        Return updateJACEDevice(devAddress, devInstance, OVERRIDE_UNOCCUPIED)
     End Function
 
     Public Shared Function activateJACEDevice(ByVal devAddress As Long, ByVal devInstance As Integer, ByVal duration As Integer) As Boolean
@@ -1210,12 +1210,12 @@ Public Class IxlaNex
 
     Public Shared Function activateBACiQDevice(ByVal devAddress As Long) As Boolean
         ' BACiQ devices take only an on or off value, 1 or 0, with no duration.
-        Return updateBACiQDeviceStatus(devAddress, 1)
+        Return updateBACiQDeviceStatus(devAddress, OVERRIDE_BACIQ_TO_OCCUPIED)
 
     End Function
 
     Public Shared Function deactivateBACiQDevice(ByVal devAddress As Long) As Boolean
-        Return updateBACiQDeviceStatus(devAddress, 0)
+        Return updateBACiQDeviceStatus(devAddress, OVERRIDE_UNOCCUPIED)
     End Function
 
     Public Shared Function updateASIC3BACnetDevice(ByVal devAddress As Long, ByVal devInstance As Integer, ByVal duration As Integer) As Boolean
@@ -1261,7 +1261,7 @@ Public Class IxlaNex
             oProcess.StartInfo.CreateNoWindow = True
             ' No duration is sent to ASIC1 devices, so their off switch comes from the
             ' deactivation pass.
-            oProcess.StartInfo.Arguments = " " & devAddress & " 19 2 85 1 -1 2 " & 2
+            oProcess.StartInfo.Arguments = " " & devAddress & " 19 2 85 1 -1 2 " & OVERRIDE_ASIC1_TO_OCCUPIED
             oProcess.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
             oProcess.Start()
 
@@ -1354,7 +1354,7 @@ Public Class IxlaNex
 
     Public Shared Function deactivateASIC3BACnetDevice(ByVal devAddress As Long, ByVal devInstance As Integer) As Boolean
         ' Deactivation is the update with a duration of 0.
-        Return updateASIC3BACnetDevice(devAddress, devInstance, 0)
+        Return updateASIC3BACnetDevice(devAddress, devInstance, OVERRIDE_UNOCCUPIED)
     End Function
 
     ''' <summary>
@@ -1600,9 +1600,9 @@ Public Class IxlaNex
                         ' these errors do not improve on a retry, so stop writing at once
                         ' -2147467259 80004005: E_FAIL
                         If Errors(1) = -2147467259 Or Errors(1) = -1073479672 Or Errors(1) = -2146959355 Then
-                            inFailCount = 2
+                            inFailCount = OPC_WRITE_RETRY_COUNT
                         End If
-                        If inFailCount = 2 Then
+                        If inFailCount = OPC_WRITE_RETRY_COUNT Then
                             printOPC_Error()
                         End If
                     End If
@@ -1990,7 +1990,7 @@ Public Class IxlaNex
         intRandom = (65534 * Rnd()) + 0.123456789
 
         ' Get ms since 1970-1-1
-        intTimeStamp = (Now.ToOADate - New Date("1970", "1", "1").ToOADate) * 24 * 60 * 60 * 1000
+        intTimeStamp = (Now.ToOADate - New Date(1970, 1, 1).ToOADate) * 24 * 60 * 60 * 1000
 
 
         ' Multiplying by the random value spreads keys made in the same millisecond.

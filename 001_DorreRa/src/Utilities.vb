@@ -89,8 +89,7 @@ Public Module Utilities
         If IsDBNull(iCode) Then
             Return False
         End If
-        Dim temp As Long = iCode
-        Return ((temp = BACnetDeviceTypeEnums.JACE) Or (temp = BACnetDeviceTypeEnums.JACE))
+        Return (CLng(iCode) = BACnetDeviceTypeEnums.JACE)
     End Function
 
 
@@ -196,11 +195,11 @@ Public Class RetryRequests
                             ' already activated is listed again on every pass until the UPDATE
                             ' below has marked its row.
                             Dim status As Integer = .Tick(.fPK)
-                            If (status = 1 Or .Activated) Then
+                            If (status = RetryRequest.SUBMIT Or .Activated) Then
                                 'Check to see if override request is too old
                                 If Now > .RequestEndTime Then
                                     .Abandoned = True
-                                    status = 0
+                                    status = RetryRequest.REMOVE
                                 Else
                                     'Not a stale dated override.  Process it
                                     Dim textMsg As String
@@ -237,7 +236,7 @@ Public Class RetryRequests
                                     ' and its key is sent again on the next pass.
                                     If (.Activated) Then
                                         ' Type 2 only changes the log wording to CURTAILING.
-                                        If .Type = 2 Then
+                                        If .Type = IxlaNex.CURTAIL_OVERRIDE Then
                                             textMsg = " CURTAILING Zone #" & .ZoneNumber & " (" & .ZoneName & ")."
                                             IxlaNex.AddTextToList(textMsg, False, "")
                                         Else
@@ -260,7 +259,7 @@ Public Class RetryRequests
                             End If
 
                             ' Status 0 covers both reaching the retry limit and expiry.
-                            If status = 0 Then
+                            If status = RetryRequest.REMOVE Then
                                 If (FailedPKs = "") Then
                                     FailedPKs = "'" & .fPK & "'"
                                 Else
@@ -348,10 +347,6 @@ End Class
 ''' </summary>
 Public Class RetryRequest
 
-    ''' <summary>
-    ''' RetryAll compares Tick results with the literals 1 and 0, so these values must stay as they
-    ''' are.
-    ''' </summary>
     Public Const SUBMIT As Integer = 1
     Public Const REMOVE As Integer = 0
     Public Const WAIT As Integer = 2
@@ -534,7 +529,7 @@ Public Class RetryDeactivations
                         With RetryDeacList(i)
                             Dim status As Integer = .Tick(.fPK)
                             ' Deactivations have no end time, so only RetryLimit stops them.
-                            If (status = 1) Then
+                            If (status = RetryDeactivation.SUBMIT) Then
                                 Dim textMsg As String
 
                                 If Not .Deactivated Then
@@ -562,7 +557,7 @@ Public Class RetryDeactivations
                                 If (.Deactivated) Then
 
                                     ' DeactivationType 2 only changes the log wording.
-                                    If .DeactivationType = 2 Then
+                                    If .DeactivationType = IxlaNex.CURTAIL_OVERRIDE Then
                                         textMsg = " CURTAILING Zone #" & .ZoneNumber & " (" & .ZoneName & ")."
                                         IxlaNex.AddTextToList(textMsg, False, "")
                                     Else
@@ -582,7 +577,7 @@ Public Class RetryDeactivations
                             End If
 
                             ' Here status 0 comes only from reaching the retry limit.
-                            If status = 0 Then
+                            If status = RetryDeactivation.REMOVE Then
                                 If (FailedPKs = "") Then
                                     FailedPKs = "'" & .fPK & "'"
                                 Else

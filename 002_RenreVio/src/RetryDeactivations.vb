@@ -97,7 +97,7 @@ Public Class RetryDeactivations
                                 'attempted to deactivate but all was successful, then we MARK it for
                                 'UPDATE so we don't waste Processor or WAN time resubmitting it yet again
                                 If cdCurRequest.Deactivated Then
-                                    If cdCurRequest.DeactivationType = 2 Then     'DeactivationType = 2 if this zone was deactivated for Curtailment.
+                                    If cdCurRequest.DeactivationType = ZoneDial_Scheduler.CURTAIL_OVERRIDE Then     'DeactivationType = 2 if this zone was deactivated for Curtailment.
                                         ZoneDial_Scheduler.AddTextToList(" CURTAILING Zone #" & CStr(cdCurRequest.ZoneNumber) & " (" & cdCurRequest.ZoneName & ").", False, "")
                                     Else
                                         ZoneDial_Scheduler.AddTextToList(" DEACTIVATED Zone #" & CStr(cdCurRequest.ZoneNumber) & " (" & cdCurRequest.ZoneName & ").", False, "")
@@ -128,14 +128,14 @@ Public Class RetryDeactivations
                         Dim logfile As String = ZoneDial_Scheduler.LogFileName
                         ' Uses a 12-hour clock with the AM/PM letter lowercased, so with an
                         ' English culture 3:04:05 PM is written as 03:04:05p.
-                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & Chr(13) & Chr(10))
-                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & Chr(13) & Chr(10))
-                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & Chr(13) & Chr(10))
+                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & vbCrLf)
+                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & vbCrLf)
+                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & vbCrLf)
                     End Try
                 Next
                 If SuccessCount > 0 Then
                     If ZoneDial_Scheduler.DEBUG_MODE_RETRYLIST Then
-                        System.IO.File.AppendAllText(ZoneDial_Scheduler.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": SuccessfulPKs = " & SuccessfulPKs & Chr(13) & Chr(10))
+                        System.IO.File.AppendAllText(ZoneDial_Scheduler.LogFileName, Format(Now, "hh:mm:sst").ToLower & ": SuccessfulPKs = " & SuccessfulPKs & vbCrLf)
                     End If
                     ' One UPDATE covers every success of this pass. timeSQL and dateSQL are pasted
                     ' in as they are, so they must already be SQL expressions. If it throws, the

@@ -28,14 +28,14 @@ Partial Public Class RetryRequests
                                 Dim state As Integer = .Tick(.fPK)
 
                                 'IF WE HAVE NOT TIMED OUT AND IT IS NOT ACTIVATED
-                                If state = 1 Or .Activated Then
+                                If state = RetryRequest.SUBMIT Or .Activated Then
 
                                     'CHECK IF OVERRIDE HAS PASSED WHOLE WINDOW
                                     If Now > .RequestEndTime Then
                                         ' Abandoned makes the removal pass drop this entry, and
                                         ' state 0 routes its PK to the failure list.
                                         .Abandoned = True
-                                        state = 0
+                                        state = RetryRequest.REMOVE
                                     Else
                                         If Not .Activated And Not .Abandoned Then
                                             'ATTEMPT ACTIVATION
@@ -69,7 +69,7 @@ Partial Public Class RetryRequests
                                         If .Activated Then
                                             ' Type 2 is logged as a curtailment and every other
                                             ' type as an activation.
-                                            If .Type = 2 Then
+                                            If .Type = ZoneDial_Scheduler.CURTAIL_OVERRIDE Then
                                                 ZoneDial_Scheduler.AddTextToList(" CURTAILING Zone #" & .ZoneNumber & " (" & .ZoneName & ").", False, "")
                                             Else
                                                 ZoneDial_Scheduler.AddTextToList(" ACTIVATED Zone #" & .ZoneNumber & " (" & .ZoneName & ").", False, "")
@@ -92,7 +92,7 @@ Partial Public Class RetryRequests
                                 End If
 
                                 'CAPTURE PK FOR DATABASE UPDATE (IF WE TIMED OUT)
-                                If state = 0 Then
+                                If state = RetryRequest.REMOVE Then
                                     If PKList_Fail = "" Then
                                         PKList_Fail = "'" & .fPK & "'"
                                     Else

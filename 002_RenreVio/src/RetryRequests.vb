@@ -122,9 +122,9 @@ Partial Public Class RetryRequests
 
                         ' Only this class's function will still have the Failed Zone.
                         Dim logfile As String = ZoneDial_Scheduler.LogFileName
-                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & Chr(13) & Chr(10))
-                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & Chr(13) & Chr(10))
-                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & Chr(13) & Chr(10))
+                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & vbCrLf)
+                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & vbCrLf)
+                        System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & vbCrLf)
                     End Try
                 Next
                 If SuccessCount > 0 Then
@@ -151,9 +151,9 @@ Partial Public Class RetryRequests
 
             ' Timestamps use a 12-hour clock with the AM/PM letter lowercased, e.g. 3:04:05 PM in
             ' an English culture becomes 03:04:05p.
-            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & Chr(13) & Chr(10))
-            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & Chr(13) & Chr(10))
-            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & Chr(13) & Chr(10))
+            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & vbCrLf)
+            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & vbCrLf)
+            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & vbCrLf)
         End Try
 
     End Sub
@@ -264,9 +264,9 @@ Partial Public Class RetryRequests
             ZoneDial_Scheduler.AddTextToList(ex.Message)
             Dim logfile As String = ZoneDial_Scheduler.LogFileName
 
-            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & Chr(13) & Chr(10))
-            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & Chr(13) & Chr(10))
-            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & Chr(13) & Chr(10))
+            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.Message & vbCrLf)
+            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.ToString & vbCrLf)
+            System.IO.File.AppendAllText(logfile, Format(Now, "hh:mm:sst").ToLower & ": " & ex.StackTrace & vbCrLf)
         End Try
 
     End Sub

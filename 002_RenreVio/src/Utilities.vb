@@ -57,7 +57,7 @@ Public Module Utilities
 
         ' The Object is converted to Long, so Nothing gives 0 and a non-numeric value throws.
         Dim deviceType As Long = iCode
-        Return deviceType = 1
+        Return deviceType = BACnetDeviceTypeEnums.ASIC1
 
     End Function
 
@@ -66,7 +66,7 @@ Public Module Utilities
         If IsDBNull(iCode) Then Return False
 
         Dim deviceType As Long = iCode
-        Return deviceType = 2 Or deviceType = 3
+        Return deviceType = BACnetDeviceTypeEnums.ASIC3 Or deviceType = BACnetDeviceTypeEnums.ASIC3vent
 
     End Function
 
@@ -75,7 +75,7 @@ Public Module Utilities
         If IsDBNull(iCode) Then Return False
 
         Dim deviceType As Long = iCode
-        Return deviceType = 7 Or deviceType = 7
+        Return deviceType = BACnetDeviceTypeEnums.JACE
 
     End Function
 
@@ -84,7 +84,7 @@ Public Module Utilities
         If IsDBNull(iCode) Then Return False
 
         Dim deviceType As Long = iCode
-        Return deviceType = 6
+        Return deviceType = BACnetDeviceTypeEnums.BACiQ
 
     End Function
 
