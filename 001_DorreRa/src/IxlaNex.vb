@@ -529,8 +529,6 @@ Public Class IxlaNex
                                     arrCurtailPKS(iCurtailedRequestCount) = "UNK"
                                 End If
 
-                                Curtail_EndTime = Nothing
-                                Curtail_EndDate = Nothing
                                 ' Both values hold the same instant, now plus the remaining
                                 ' minutes. The UPDATE below takes the time from one array and the
                                 ' date from the other. Example: 23:50 plus 20 minutes gives 00:10
@@ -550,7 +548,7 @@ Public Class IxlaNex
                             ' A request that succeeds here is taken off the retry list by its key.
                             RetryRequests.Remove(rs.Fields("fPK").Value)
 
-                            Dim idx As Object
+                            Dim idx As Integer
                             ' Slot 0 of Notifications is never filled. Entries start at index 1,
                             ' and the sending loop starts there too.
                             idx = Notifications.Length
@@ -1053,7 +1051,7 @@ Public Class IxlaNex
         ' any such request is a conflict
         bConflict = Not rs.EOF
 
-        If Not rs.EOF And bConflict Then
+        If bConflict Then
             rs.MoveFirst()
             If DEBUG_MODE_CURTAILMENT Then
                 File.AppendAllText(Me.LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": " _
@@ -1228,7 +1226,7 @@ Public Class IxlaNex
             oProcess.StartInfo.UseShellExecute = False
             oProcess.StartInfo.RedirectStandardOutput = True
             oProcess.StartInfo.CreateNoWindow = True
-            oProcess.StartInfo.Arguments = " " & devAddress & " 2 " & devInstance & " 85 1 -1 4 " & CDbl(duration)
+            oProcess.StartInfo.Arguments = " " & devAddress & " 2 " & devInstance & " 85 1 -1 4 " & duration
 
             oProcess.StartInfo.FileName = "c:\ZALDETIA Controls\BACnetTools\bacwp.exe"
             oProcess.Start()
@@ -1819,7 +1817,7 @@ Public Class IxlaNex
 
             ' The result reflects the real connection state, so an already open connection also
             ' returns True.
-            bIsOpen = If(activeConn.State = ADODB.ObjectStateEnum.adStateOpen, True, False)
+            bIsOpen = (activeConn.State = ADODB.ObjectStateEnum.adStateOpen)
 
         Catch ex As Exception
             File.AppendAllText(Me.LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": " & ex.Message & vbCrLf)

@@ -39,14 +39,12 @@ Public Module Utilities
     ''' </summary>
     Friend Function findOtherInstanceByName(ByVal processName As String) As Integer
         Dim result As Integer = 0
-        Dim thisProcess As Int32
 
         processes = Process.GetProcessesByName(processName)
 
         ' Only the first match is read, because the loop exits after one iteration.
         For Each proc In processes
-            thisProcess = proc.Id
-            result = thisProcess
+            result = proc.Id
             Exit For
         Next
 

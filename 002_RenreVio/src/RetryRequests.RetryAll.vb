@@ -55,9 +55,9 @@ Partial Public Class RetryRequests
                                                 ElseIf Utilities.isASIC3Device(.BACnetDeviceCode) Then
                                                     ' Only the ASIC3 and generic BACnet calls receive
                                                     ' the instance number and duration.
-                                                    .Activated = ZoneDial_Scheduler.updateASIC3BACnetDevice(.Address, (.InstanceNum), .Duration)
+                                                    .Activated = ZoneDial_Scheduler.updateASIC3BACnetDevice(.Address, .InstanceNum, .Duration)
                                                 Else 'ASC2, FEC, etc
-                                                    .Activated = ZoneDial_Scheduler.activateBACnetDevice(.Address, (.InstanceNum), .Duration)
+                                                    .Activated = ZoneDial_Scheduler.activateBACnetDevice(.Address, .InstanceNum, .Duration)
                                                 End If
 
                                             Else 'ALL other Devices

@@ -95,8 +95,6 @@ Partial Public Class RetryRequests
                                 ElseIf Not cdCurRequest.Abandoned Then
                                     ' If a Manuall operator had intervened, then we shouldn't try to play the schedule
                                     ' or a COV trigger or else it will Turn the zone ON anyway.
-                                    Dim logfile As String = ZoneDial_Scheduler.LogFileName
-
                                     ZoneDial_Scheduler.AddTextToList("DENIED: " & " (" & cdCurRequest.ZoneName & ")." & " VIA RE-TRY LIST.")
                                     ZoneDial_Scheduler.AddTextToList("WAS NOT ACTIVE ON RETRY")
                                     ZoneDial_Scheduler.AddTextToList("REMOVED Zone #" & CStr(cdCurRequest.ZoneNumber) & " (" & cdCurRequest.ZoneName & ")." & " FROM RETRY LIST.")
@@ -220,8 +218,6 @@ Partial Public Class RetryRequests
                                 ElseIf Not cdCurRequest.Abandoned Then
                                     ' If a Manuall operator had intervened, then we shouldn't try to play the schedule
                                     ' or a COV trigger or else it will Turn the zone ON anyway.
-                                    Dim logfile As String = ZoneDial_Scheduler.LogFileName
-
                                     ZoneDial_Scheduler.AddTextToList("DENIED: " & " (" & cdCurRequest.ZoneName & ")." & " VIA RE-TRY LIST.")
                                     ZoneDial_Scheduler.AddTextToList("WAS NOT ACTIVE ON RETRY")
                                     ZoneDial_Scheduler.AddTextToList("REMOVED Zone #" & CStr(cdCurRequest.ZoneNumber) & " (" & cdCurRequest.ZoneName & ")." & " FROM RETRY LIST.")
