@@ -207,8 +207,8 @@ Public Class IxlaNex
         Dim inFailedPKs(MAX_RETRY_COUNT + 1) As String
         Dim strExecutedDeactivationPKs As String = ""
         Dim inFailedDeactivationPKs(51) As String
-        Dim FAILED_EVENT_TIME As String = ""
-        Dim FAILED_EVENT_DATE As String = ""
+        Dim EXECUTE_EVENT_TIME As String = ""
+        Dim EXECUTE_EVENT_DATE As String = ""
         '
         Dim timeString As String
         Dim timeCurrent As Date
@@ -299,14 +299,14 @@ Public Class IxlaNex
             Dim MinuteDuration As Object
             Dim TotalMinutes As Double
             Dim bValidRequest As Boolean
-            Dim bondcString As String = ""
+            Dim notificationEntry As String = ""
             Dim excludedZonePKList As String = ""
             Dim sNotification As String
             Dim zoneNumber As Integer
 
             ' set up curtailment arrays so we can use transactions to prevent false reversals
             Dim arrCurtailPKS() As String
-            Dim arrCurtailStartDate() As Date
+            Dim arrCurtailEndTime() As Date
             Dim arrCurtailEndDate() As Date
             Dim Curtail_EndTime As Date
             Dim Curtail_EndDate As Date
@@ -438,13 +438,13 @@ Public Class IxlaNex
                         ' Missing hours or minutes count as zero.
                         TotalMinutes = TimeDuration * 60 + MinuteDuration
 
-                        Dim timeLeftMinutes As Long
+                        Dim minutesSinceStart As Long
                         ' Minutes already gone since the scheduled start are taken off, so a late
                         ' activation still ends at the requested time. Example: 2 h 30 min
                         ' requested, started 40 min ago, gives 150 - 40 = 110 minutes. The result
                         ' is never below 1.
-                        timeLeftMinutes = DateDiff(DateInterval.Minute, ThisDateTime, Date.Now)
-                        TotalMinutes = Math.Max(1, TotalMinutes - timeLeftMinutes)
+                        minutesSinceStart = DateDiff(DateInterval.Minute, ThisDateTime, Date.Now)
+                        TotalMinutes = Math.Max(1, TotalMinutes - minutesSinceStart)
 
                         If DEBUG_MODE_LINE_DETAIL Then
                             File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": processing " & rs.Fields("fPK").Value & vbCrLf)
@@ -503,15 +503,15 @@ Public Class IxlaNex
                             File.AppendAllText(LogFileName, Format(Now(), "hh:mm:sst").ToLower & ": OK " & rs.Fields("fPK").Value & vbCrLf)
 
                             'start build of successful activation notification msg
-                            bondcString = rs.Fields("rRequestingUser").Value
+                            notificationEntry = rs.Fields("rRequestingUser").Value
                             'Requesting user ID
-                            bondcString = bondcString & "~" & rs.Fields("ZoneName").Value
+                            notificationEntry = notificationEntry & "~" & rs.Fields("ZoneName").Value
                             'Zone name
-                            bondcString = bondcString & "~" & rs.Fields("fZoneNumber").Value
+                            notificationEntry = notificationEntry & "~" & rs.Fields("fZoneNumber").Value
                             'Zone Number
-                            bondcString = bondcString & "~" & ThisDateTime.ToString("MM/dd/yyyy HH.mm.s")
+                            notificationEntry = notificationEntry & "~" & ThisDateTime.ToString("MM/dd/yyyy HH.mm.s")
                             'Start time and date of request
-                            bondcString = bondcString & "~" & EndThisDateTime.ToString("MM/dd/yyyy HH.mm.s")
+                            notificationEntry = notificationEntry & "~" & EndThisDateTime.ToString("MM/dd/yyyy HH.mm.s")
                             'End time and date of request
 
                             If rs.Fields("fType").Value = CURTAIL_OVERRIDE Then
@@ -519,9 +519,9 @@ Public Class IxlaNex
                                 ' The curtailment arrays are used from index 1. Each Preserve
                                 ' keeps one spare slot beyond the current count.
                                 ReDim Preserve arrCurtailPKS(iCurtailedRequestCount + 1)
-                                ReDim Preserve arrCurtailStartDate(iCurtailedRequestCount + 1)
+                                ReDim Preserve arrCurtailEndTime(iCurtailedRequestCount + 1)
                                 ReDim Preserve arrCurtailEndDate(iCurtailedRequestCount + 1)
-                                bondcString &= "~0~is being deactivated at"
+                                notificationEntry &= "~0~is being deactivated at"
 
                                 If Not IsDBNull(rs.Fields("rCurtailedRequest").Value) Then
                                     arrCurtailPKS(iCurtailedRequestCount) = rs.Fields("rCurtailedRequest").Value
@@ -538,11 +538,11 @@ Public Class IxlaNex
                                 Curtail_EndTime = DateAdd(DateInterval.Minute, TotalMinutes, Curtail_EndTime)
                                 Curtail_EndDate = DateAdd(DateInterval.Minute, TotalMinutes, Curtail_EndDate)
 
-                                arrCurtailStartDate(iCurtailedRequestCount) = Curtail_EndTime
+                                arrCurtailEndTime(iCurtailedRequestCount) = Curtail_EndTime
                                 arrCurtailEndDate(iCurtailedRequestCount) = Curtail_EndDate
 
                             Else
-                                bondcString &= "~1~is active until"
+                                notificationEntry &= "~1~is active until"
                             End If
 
                             ' A request that succeeds here is taken off the retry list by its key.
@@ -554,7 +554,7 @@ Public Class IxlaNex
                             idx = Notifications.Length
 
                             ReDim Preserve Notifications(idx)
-                            Notifications(idx) = bondcString
+                            Notifications(idx) = notificationEntry
 
                         Else
                             ' OK - failure
@@ -567,8 +567,8 @@ Public Class IxlaNex
                                 ' or more joins the retry list on this failure.
                                 If (rs.Fields("fExecuteTryCount").Value + 1) >= MAX_RETRY_COUNT Then
 
-                                    Dim deviceAddress As Integer = 0
-                                    If Not IsDBNull(rs.Fields("fBACnetDeviceCode").Value) Then deviceAddress = CInt(rs.Fields("fBACnetDeviceCode").Value)
+                                    Dim deviceCode As Integer = 0
+                                    If Not IsDBNull(rs.Fields("fBACnetDeviceCode").Value) Then deviceCode = CInt(rs.Fields("fBACnetDeviceCode").Value)
 
                                     RetryRequests.Add(New RetryRequest( _
                                         CStr(rs.Fields("fPK").Value), _
@@ -582,7 +582,7 @@ Public Class IxlaNex
                                         rs.Fields("fZoneNumber").Value, _
                                         rs.Fields("ZoneName").Value, _
                                         rs.Fields("fBACnet").Value, _
-                                        deviceAddress, EndThisDateTime))
+                                        deviceCode, EndThisDateTime))
 
                                 End If
                             End If
@@ -634,8 +634,8 @@ Public Class IxlaNex
 
                             Dim failTime As Date = Date.Now
 
-                            FAILED_EVENT_TIME = "#" & failTime.ToString("T") & "#"
-                            FAILED_EVENT_DATE = "#" & failTime.ToString("d") & "#"
+                            EXECUTE_EVENT_TIME = "#" & failTime.ToString("T") & "#"
+                            EXECUTE_EVENT_DATE = "#" & failTime.ToString("d") & "#"
 
 
                             ' The failed keys are grouped by their new try count, so one UPDATE
@@ -672,8 +672,8 @@ Public Class IxlaNex
 
             ' The same timestamp is written as the execute time for successful rows and for failed
             ' ones.
-            FAILED_EVENT_TIME = "#" & updateTime.ToString("T") & "#"
-            FAILED_EVENT_DATE = "#" & updateTime.ToString("d") & "#"
+            EXECUTE_EVENT_TIME = "#" & updateTime.ToString("T") & "#"
+            EXECUTE_EVENT_DATE = "#" & updateTime.ToString("d") & "#"
 
 
             If iCurtailedRequestCount > 0 Then
@@ -686,7 +686,7 @@ Public Class IxlaNex
                         ' minutes. After that moment its row matches the fEndTime < now test of
                         ' the deactivation query.
                         sSQL = "UPDATE tbl_Executed_Overrides SET " _
-                            & " fEndTime = #" & arrCurtailEndDate(i).ToString("hh:mm:ss tt") & "#, fEndDate = #" & arrCurtailStartDate(i).ToString("MM/dd/yyyy") & "# " _
+                            & " fEndTime = #" & arrCurtailEndTime(i).ToString("hh:mm:ss tt") & "#, fEndDate = #" & arrCurtailEndDate(i).ToString("MM/dd/yyyy") & "# " _
                             & "WHERE fPK = '" & SqlText(arrCurtailPKS(i)) & "'"
 
                         activeConn.Execute(sSQL)
@@ -703,7 +703,7 @@ Public Class IxlaNex
                 End If
 
                 sSQL = "UPDATE tbl_Executed_Overrides SET fExecuted = 1, " _
-                    & " fSchedulerExecuteTime = " & FAILED_EVENT_TIME & ", fSchedulerExecuteDate = " & FAILED_EVENT_DATE & " " _
+                    & " fSchedulerExecuteTime = " & EXECUTE_EVENT_TIME & ", fSchedulerExecuteDate = " & EXECUTE_EVENT_DATE & " " _
                     & "WHERE fPK IN (" & inSuccessfulPKs & ")"
 
                 activeConn.Execute(sSQL)
@@ -724,8 +724,8 @@ Public Class IxlaNex
                         sSQL =
                             "UPDATE tbl_Executed_Overrides" &
                             " SET fExecuteTryCount = " & idxID &
-                            ", fSchedulerExecuteTime = " & FAILED_EVENT_TIME &
-                            ", fSchedulerExecuteDate = " & FAILED_EVENT_DATE &
+                            ", fSchedulerExecuteTime = " & EXECUTE_EVENT_TIME &
+                            ", fSchedulerExecuteDate = " & EXECUTE_EVENT_DATE &
                             " WHERE fPK IN (" & inFailedPKs(idxID) & ")"
                         activeConn.Execute(sSQL)
 
@@ -738,7 +738,7 @@ Public Class IxlaNex
 
             ' The retry list gets the open connection and the same timestamps as the batch
             ' updates.
-            RetryRequests.RetryAll(activeConn, FAILED_EVENT_TIME, FAILED_EVENT_DATE)
+            RetryRequests.RetryAll(activeConn, EXECUTE_EVENT_TIME, EXECUTE_EVENT_DATE)
 
             ''''''''''''''''''''''''''''''''''
             ' DEACTIVATION LOGIC
@@ -800,8 +800,8 @@ Public Class IxlaNex
                     While rs.EOF = False
 
 
-                        Dim deviceReadAddressAll As Long
-                        deviceReadAddressAll = CLng(rs.Fields("fDeviceAddress").Value)
+                        Dim deviceAddress As Long
+                        deviceAddress = CLng(rs.Fields("fDeviceAddress").Value)
 
                         Dim failInvalidCount As Integer = 0
                         ' The stored deactivation try count is the starting point for this row's
@@ -809,19 +809,19 @@ Public Class IxlaNex
                         If Not IsDBNull(rs.Fields("fDeactivateTryCount").Value) Then failInvalidCount = CInt(rs.Fields("fDeactivateTryCount").Value)
 
                         If Utilities.isASIC1Device(rs.Fields("fBACnetDeviceCode").Value) Then
-                            bValidRequest = deactivateASIC1BACnetDevice(deviceReadAddressAll)
+                            bValidRequest = deactivateASIC1BACnetDevice(deviceAddress)
 
                         ElseIf Utilities.isASIC3Device(rs.Fields("fBACnetDeviceCode").Value) Then
-                            bValidRequest = deactivateASIC3BACnetDevice(deviceReadAddressAll, rs.Fields("fInstanceNumber").Value)
+                            bValidRequest = deactivateASIC3BACnetDevice(deviceAddress, rs.Fields("fInstanceNumber").Value)
 
                         ElseIf Utilities.isBACiQDevice(rs.Fields("fBACnetDeviceCode").Value) Then
-                            bValidRequest = deactivateBACiQDevice(deviceReadAddressAll)
+                            bValidRequest = deactivateBACiQDevice(deviceAddress)
 
                         ElseIf Utilities.isJACEDevice(rs.Fields("fBACnetDeviceCode").Value) Then
-                            bValidRequest = deactivateJACEDevice(deviceReadAddressAll, rs.Fields("fInstanceNumber").Value)
+                            bValidRequest = deactivateJACEDevice(deviceAddress, rs.Fields("fInstanceNumber").Value)
 
                         Else
-                            bValidRequest = deactivateBACnetDevice(deviceReadAddressAll, rs.Fields("fInstanceNumber").Value)
+                            bValidRequest = deactivateBACnetDevice(deviceAddress, rs.Fields("fInstanceNumber").Value)
 
                         End If
 
@@ -846,8 +846,8 @@ Public Class IxlaNex
                             sNotification = "[" & Date.Now.ToLongTimeString & "] Deactivation FAILED Zone #" & rs.Fields("fZoneNumber").Value & " - (" & rs.Fields("fName").Value & ")"
                             AddTextToList(sNotification, False)
 
-                            FAILED_EVENT_TIME = "#" & Date.Now.ToString("T") & "#"
-                            FAILED_EVENT_DATE = "#" & Date.Now.ToString("d") & "#"
+                            EXECUTE_EVENT_TIME = "#" & Date.Now.ToString("T") & "#"
+                            EXECUTE_EVENT_DATE = "#" & Date.Now.ToString("d") & "#"
 
                             ' The slot index is the try count after this failure. The query admits
                             ' counts below 50, so the index is at most 50 and fits the 52-slot
@@ -928,7 +928,7 @@ Public Class IxlaNex
 
 
                 ' retry the deactivations that have failed too often
-                RetryDeactivations.RetryAllDeactivations(activeConn, FAILED_EVENT_TIME, FAILED_EVENT_DATE)
+                RetryDeactivations.RetryAllDeactivations(activeConn, EXECUTE_EVENT_TIME, EXECUTE_EVENT_DATE)
 
 
                 '----------------------------------------------
@@ -937,8 +937,8 @@ Public Class IxlaNex
                 If Notifications.Length > 1 Then
                     For ix As Integer = 1 To Notifications.Length - 1
 
-                        ' The positions here match the order in which bondcString was built during
-                        ' activation.
+                        ' The positions here match the order in which notificationEntry was built
+                        ' during activation.
                         Dim notificationParts() As String = Notifications(ix).Split("~"c)
                         Dim RequestingUser_PK As String = notificationParts(0)
                         Dim Zone_Name As String = notificationParts(1)
@@ -1082,7 +1082,7 @@ Public Class IxlaNex
             ' The end time keeps hours and minutes only. Example: at 22:41:30 with 30 minutes the
             ' row gets 11:11 PM on today's date.
             activeConn.Execute("UPDATE tbl_Executed_Overrides SET " _
-                               & " fEndTime = #" & EndDate.ToString("hh:mm tt") & "#, fEndDate = #" & EndTime.ToString("MM/dd/yyyy") & "# " _
+                               & " fEndTime = #" & EndTime.ToString("hh:mm tt") & "#, fEndDate = #" & EndDate.ToString("MM/dd/yyyy") & "# " _
                                & "WHERE fPK = '" & SqlText(theCurtailedRequestPK) & "'")
 
             bUpdated = True
